@@ -1,0 +1,8 @@
+Module Module1
+    Public filename As String
+    Public comportnum As Integer
+    Public m_CommPort As New Rs232
+    Public t As Threading.Thread
+    Public m_ModemPort As Integer
+    Public s As String
+End Module
