@@ -71,8 +71,8 @@ Public Class FirmwareUpdate
                             4096)
 
         Catch ex As Exception
-            Me.Close()
             MsgBox("Could not open COM port.")
+            Me.Close()
         End Try
         Try
             'Erase any data previously in memory
@@ -159,8 +159,8 @@ Public Class FirmwareUpdate
                 If break Then
 
                     datapagesctr = datapagesctr + 1
-                    buffer(0) = (i / 256 - 0.5) Xor cksum
-                    cksum = (i / 256 - 0.5) Xor cksum
+                    buffer(0) = (i \ 256) Xor cksum
+                    cksum = (i \ 256) Xor cksum
                     m_CommPort.Write(buffer)
                     buffer(0) = (i Mod 256) Xor cksum
                     cksum = (i Mod 256) Xor cksum
