@@ -22,11 +22,12 @@ Public Class FirmwareUpdate
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'And clear memory so that it is not stored in readable form in page file, as sometimes happens when application is closed.
         Dim mem_clear1, mem_clear_2 As GCHandle
-        Dim h3b As String = "CHANGEME"
+        Dim h3b As String = New String("CHANGEME".ToCharArray())
         mem_clear1 = GCHandle.Alloc(h3b, GCHandleType.Pinned)
         Try
             s = DecryptFile(filename, h3b)
         Catch
+            s = Nothing 'Shown as a firmware file that cannot be read.
         End Try
 
         mem_clear_2 = GCHandle.Alloc(s, GCHandleType.Pinned)
@@ -72,7 +73,8 @@ Public Class FirmwareUpdate
 
         Catch ex As Exception
             MsgBox("Could not open COM port.")
-            Me.Close()
+            Me.BeginInvoke(New MethodInvoker(AddressOf Close))
+            Exit Sub
         End Try
         Try
             'Erase any data previously in memory
@@ -98,6 +100,9 @@ Public Class FirmwareUpdate
             Try : login.Close() : Catch ex As Exception : End Try
 
         Catch ex As Exception
+            MsgBox("Could not read firmware file.")
+            Me.BeginInvoke(New MethodInvoker(AddressOf Close))
+            Exit Sub
         End Try
         Dim ai As Integer
         abort = True
@@ -216,7 +221,7 @@ Public Class FirmwareUpdate
             m_CommPort.Close()
         Catch
         End Try
-        Me.Close()
+        Me.BeginInvoke(New MethodInvoker(AddressOf Close))
     End Sub
 
     Private Sub ConECU()
@@ -245,15 +250,16 @@ Public Class FirmwareUpdate
         des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
         des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
 
-        Dim fsInput As New System.IO.FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
-        Dim encstream As ICryptoTransform = des.CreateDecryptor()
-        Dim csEncrypt As New CryptoStream(fsInput, encstream, CryptoStreamMode.Read)
-        Dim sReturnValue As String
+        Using fsInput As New System.IO.FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
+            Dim encstream As ICryptoTransform = des.CreateDecryptor()
+            Dim csEncrypt As New CryptoStream(fsInput, encstream, CryptoStreamMode.Read)
+            Dim sReturnValue As String
 
-        sReturnValue = New System.IO.StreamReader(csEncrypt).ReadToEnd
+            sReturnValue = New System.IO.StreamReader(csEncrypt).ReadToEnd
 
 
-        Return sReturnValue
+            Return sReturnValue
+        End Using
 
     End Function
 
