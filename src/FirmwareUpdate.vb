@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Threading
-imports System.text
+Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Runtime.InteropServices
 
