@@ -3,7 +3,7 @@ Partial Class FirmwareUpdate
 
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            login.Close()
+            hexReader.Close()
         Catch
         End Try
         Try

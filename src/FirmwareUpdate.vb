@@ -9,7 +9,7 @@ Public Class FirmwareUpdate
     Private m_IsModemFound As Boolean = False
     Dim sr As StreamReader
     Dim path As String = Mid(Application.ExecutablePath, 1, InStrRev(Application.ExecutablePath, "\"))
-    Dim login As StreamReader
+    Dim hexReader As StreamReader
     Dim datapagestot As Integer = 0
     Dim datapagesctr As Integer = 0
     Public Declare Sub ZeroMemory Lib "kernel32.dll" Alias "ZeroMemory" (ByVal addr As IntPtr, ByVal size As Int32)
@@ -22,16 +22,16 @@ Public Class FirmwareUpdate
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'And clear memory so that it is not stored in readable form in page file, as sometimes happens when application is closed.
         Dim mem_clear1, mem_clear_2 As GCHandle
-        Dim h3b As String = New String("CHANGEME".ToCharArray())
-        mem_clear1 = GCHandle.Alloc(h3b, GCHandleType.Pinned)
+        Dim key As String = New String("CHANGEME".ToCharArray())
+        mem_clear1 = GCHandle.Alloc(key, GCHandleType.Pinned)
         Try
-            s = DecryptFile(filename, h3b)
+            s = DecryptFile(filename, key)
         Catch
             s = Nothing 'Shown as a firmware file that cannot be read.
         End Try
 
         mem_clear_2 = GCHandle.Alloc(s, GCHandleType.Pinned)
-        ZeroMemory(mem_clear1.AddrOfPinnedObject, h3b.Length * 2)
+        ZeroMemory(mem_clear1.AddrOfPinnedObject, key.Length * 2)
         mem_clear1.Free()
         t = New Threading.Thread(AddressOf startupgrade)
         t.IsBackground = True
@@ -82,9 +82,9 @@ Public Class FirmwareUpdate
                 memdata(datalength) = 255
             Next
             'Read data from file-s, place it in memory array.
-            login = New StreamReader(New MemoryStream(New ASCIIEncoding().GetBytes(s)))
-            Do While login.Peek <> -1
-                str = login.ReadLine
+            hexReader = New StreamReader(New MemoryStream(New ASCIIEncoding().GetBytes(s)))
+            Do While hexReader.Peek <> -1
+                str = hexReader.ReadLine
                 j = Val("&h" & Mid(str, 8, 2))
                 If j = 2 Then
                     offset = 16 * (256 * Val("&h" & Mid(str, 10, 2)) + Val("&h" & Mid(str, 12, 2)))
@@ -97,18 +97,18 @@ Public Class FirmwareUpdate
                     Next
                 End If
             Loop
-            Try : login.Close() : Catch ex As Exception : End Try
+            Try : hexReader.Close() : Catch ex As Exception : End Try
 
         Catch ex As Exception
             MsgBox("Could not read firmware file.")
             Me.BeginInvoke(New MethodInvoker(AddressOf Close))
             Exit Sub
         End Try
-        Dim ai As Integer
+        Dim prgKey As Integer
         abort = True
 
         Try
-            ai = 63  'KEY_prg ("?")
+            prgKey = 63  'KEY_prg ("?")
             cksum = 108
             Do
                 If break Then
@@ -132,8 +132,8 @@ Public Class FirmwareUpdate
             End If
 
             ReDim buffer(0)
-            buffer(0) = ai Xor cksum
-            cksum = ai Xor cksum
+            buffer(0) = prgKey Xor cksum
+            cksum = prgKey Xor cksum
             Try
                 m_CommPort.Write(buffer)
             Catch ex As Exception
@@ -251,11 +251,11 @@ Public Class FirmwareUpdate
         des.IV = System.Text.ASCIIEncoding.ASCII.GetBytes(sKey)
 
         Using fsInput As New System.IO.FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
-            Dim encstream As ICryptoTransform = des.CreateDecryptor()
-            Dim csEncrypt As New CryptoStream(fsInput, encstream, CryptoStreamMode.Read)
+            Dim decryptor As ICryptoTransform = des.CreateDecryptor()
+            Dim csDecrypt As New CryptoStream(fsInput, decryptor, CryptoStreamMode.Read)
             Dim sReturnValue As String
 
-            sReturnValue = New System.IO.StreamReader(csEncrypt).ReadToEnd
+            sReturnValue = New System.IO.StreamReader(csDecrypt).ReadToEnd
 
 
             Return sReturnValue
