@@ -50,7 +50,6 @@ Public Class FirmwareUpdate
         Dim checksum As Integer
         Dim cksum As Integer
         Dim b1 As Char
-        Dim si As MethodInvoker
         Dim break As Boolean = False
 
         m_ModemPort = comportnum
@@ -124,8 +123,7 @@ Public Class FirmwareUpdate
                 End Try
                 System.Threading.Thread.Sleep(10)
             Loop
-            si = New MethodInvoker(AddressOf Uploading)
-            Me.BeginInvoke(si)
+            Me.BeginInvoke(New MethodInvoker(AddressOf Uploading))
             If break = True Then
                 Throw New System.Exception
 
@@ -142,8 +140,7 @@ Public Class FirmwareUpdate
             If m_CommPort.Read(1) <> -1 Then
                 b1 = Chr(m_CommPort.InputStream(0))
             End If
-            si = New MethodInvoker(AddressOf ConECU)
-            Me.BeginInvoke(si)
+            Me.BeginInvoke(New MethodInvoker(AddressOf ConECU))
             datapagestot = 0
             datapagesctr = 0
             For i = 0 To 507  'ROM size limited to fixed value of 508 pages of 256 bytes.
@@ -195,8 +192,7 @@ Public Class FirmwareUpdate
                         Exit For
                     End If
                 End If
-                Dim si3 As New MethodInvoker(AddressOf progbar)
-                Me.BeginInvoke(si3)
+                Me.BeginInvoke(New MethodInvoker(AddressOf progbar))
             Next
             buffer(0) = 255 Xor cksum
             cksum = 255 Xor cksum
@@ -207,8 +203,7 @@ Public Class FirmwareUpdate
 
             m_CommPort.Write(buffer)
             If abort = False Then
-                si = New MethodInvoker(AddressOf DoneECU)
-                Me.BeginInvoke(si)
+                Me.BeginInvoke(New MethodInvoker(AddressOf DoneECU))
             End If
             System.Threading.Thread.Sleep(500)
 
@@ -253,12 +248,7 @@ Public Class FirmwareUpdate
         Using fsInput As New System.IO.FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
             Dim decryptor As ICryptoTransform = des.CreateDecryptor()
             Dim csDecrypt As New CryptoStream(fsInput, decryptor, CryptoStreamMode.Read)
-            Dim sReturnValue As String
-
-            sReturnValue = New System.IO.StreamReader(csDecrypt).ReadToEnd
-
-
-            Return sReturnValue
+            Return New System.IO.StreamReader(csDecrypt).ReadToEnd
         End Using
 
     End Function
